@@ -176,10 +176,9 @@ Public Class Hello
 	End Sub
 
     Protected Sub ProcessJsNet(ByVal Command As String)
-        ' The JS7 object is built from the host and the command text and run at once.
-        Dim c As New js4far.JS7(m_Far, Command)
+        ' The ScriptRunner is built from the host and the command text and runs it at once.
+        Dim c As New js4far.ScriptRunner(m_Far, Command)
 
-        c.Execute()
         c = Nothing
     End Sub
 

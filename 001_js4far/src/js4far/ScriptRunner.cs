@@ -118,9 +118,9 @@ namespace js4far {
             Microsoft.JScript.LateBinding buttons = new Microsoft.JScript.LateBinding("Buttons");
             Microsoft.JScript.LateBinding buttonsAdd = new Microsoft.JScript.LateBinding("Add");
             Microsoft.JScript.LateBinding show = new Microsoft.JScript.LateBinding("Show");
-            // Splits the exception text into rows on CRLF; for example, "A\r\nB" gives two rows
-            // added to the body in order.
-            lines = new System.Text.RegularExpressions.Regex("\r\n").Split(__err.ToString());
+            // Splits the exception text into rows on line breaks, CRLF or LF; for example, "A\r\nB"
+            // gives two rows added to the body in order.
+            lines = new System.Text.RegularExpressions.Regex("\r?\n").Split(__err.ToString());
             // All members are late-bound by name, so a host object without CreateObject, Header,
             // Body, Buttons or Show fails only at run time.
             createObject.obj = Microsoft.JScript.Convert.ToObject(Far, ((Microsoft.JScript.INeedEngine)this).GetEngine());
@@ -151,6 +151,7 @@ namespace js4far {
         Microsoft.JScript.Vsa.VsaEngine Microsoft.JScript.INeedEngine.GetEngine() {
             if (engine == null) {
                 engine = Microsoft.JScript.Vsa.VsaEngine.CreateEngineWithType(typeof(ScriptRunner).TypeHandle);
+                new ScriptGlobalScope(engine.GetMainScope()).RegisterImports();
             }
             return engine;
         }
