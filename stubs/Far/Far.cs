@@ -56,8 +56,9 @@ namespace Far.NET {
         }
         /// <summary>Selects the named items; returns the names that are not in the panel.</summary>
         internal string[] Select(string[] names) {
-            Selected = new PanelItems(Items().Where(i => i.Name != ".." && names.Contains(i.Name)));
-            return names.Except(Items().Select(i => i.Name)).ToArray();
+            List<PanelItem> items = Items().ToList();
+            Selected = new PanelItems(items.Where(i => i.Name != ".." && names.Contains(i.Name)));
+            return names.Except(items.Select(i => i.Name)).ToArray();
         }
     }
 
