@@ -154,6 +154,7 @@ Public Class Hello
             GetDate = d.picker.Value.ToString(New System.Globalization.DateTimeFormatInfo().LongDatePattern)
         End If
 
+        d.Dispose()
         d = Nothing
     End Function
 
@@ -190,8 +191,8 @@ Public Class Hello
 
     ''' <summary>
     ''' An existing file named with the digest extension is tested against the file whose name lacks
-    ''' it. Any other existing file gets a new digest file. An empty name means the panel selection
-    ''' is processed.
+    ''' it. Any other existing file that can be read gets a new digest file. An empty name means the
+    ''' panel selection is processed.
     ''' </summary>
     Protected Sub ProcessMd5(ByVal FileName As String)
         If FileName <> "" Then
@@ -224,7 +225,10 @@ Public Class Hello
                         If cr <> "" Then
                             md1 = DkmS.DkmSLib.md5File(fiDig.FullName)
 
-                            m_Far.Msg("Test for file [" & f & "] " & IIf(cr = md1, "successful", "failed"), "md5.NET")
+                            ' md5File gives empty text when the file cannot be read, after showing why.
+                            If md1 <> "" Then
+                                m_Far.Msg("Test for file [" & f & "] " & IIf(cr = md1, "successful", "failed"), "md5.NET")
+                            End If
                         Else
                             m_Far.Msg("File [" & FileName & "] contains no digest", "md5.NET")
                         End If
@@ -236,6 +240,8 @@ Public Class Hello
                     ' file because append is False.
                     Dim digName As String = FileName & md5digExt
                     Dim digString As String = DkmS.DkmSLib.md5File(FileName)
+                    ' An unreadable file gives empty text, and md5File has shown why; nothing is written.
+                    If digString = "" Then Exit Sub
 
                     Dim fs As New StreamWriter(digName, False)
                     Try
