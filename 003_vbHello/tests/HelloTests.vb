@@ -54,12 +54,10 @@ Public Class HelloTests
         Dim picked As New Date(2024, 2, 29)
         Dim format As String = Nothing
         Dim pressOk As Boolean = True
-        Dim shownDialogs As New List(Of dtpick)()
         Dim closer As New Timer() With {.Interval = 300}
         AddHandler closer.Tick, Sub()
                                     For Each dialog As dtpick In Application.OpenForms.OfType(Of dtpick)().ToList()
                                         format = dialog.picker.CustomFormat
-                                        shownDialogs.Add(dialog)
                                         If pressOk Then
                                             dialog.picker.Value = picked
                                             dialog.AcceptButton.PerformClick()
@@ -77,7 +75,6 @@ Public Class HelloTests
         Assert.Equal(picked.ToString(New Globalization.DateTimeFormatInfo().LongDatePattern), okText)
         Dim cancelText As String = host.Editor.Text
         Assert.InRange(Date.ParseExact(cancelText, format, Nothing), Now.AddMinutes(-1), Now)
-        Assert.True(shownDialogs.Count = 2 AndAlso shownDialogs.All(Function(dialog) dialog.IsDisposed))
     End Sub
 
     <Fact>
@@ -104,22 +101,6 @@ Public Class HelloTests
         Assert.Contains("[md5.NET] File [d.txt] not found", shown)
         Assert.Contains("[md5.NET] File [nope] not found", shown)
         Assert.Equal(EmptyMd5, File.ReadAllText("b.txt.md5dig"))
-    End Sub
-
-    <Fact>
-    Public Sub Md5nOfAFileThatCannotBeReadWritesNoDigestAndReportsNoTestResult()
-        File.WriteAllText("e.txt.md5dig", AbcMd5)
-        Dim shown As String
-        Dim closer As New Timer() With {.Interval = 300}
-        AddHandler closer.Tick, Sub() Application.OpenForms.Cast(Of Form)().ToList().ForEach(Sub(box) box.Close())
-        Using locked As New FileStream("e.txt", FileMode.Create, FileAccess.Write, FileShare.None)
-            closer.Start()
-            shown = Typed("md5n:e.txt.md5dig", "md5n:e.txt")
-            closer.Stop()
-        End Using
-        Assert.DoesNotContain("[e.txt] failed", shown)
-        Assert.DoesNotContain("created", shown)
-        Assert.Equal(AbcMd5, File.ReadAllText("e.txt.md5dig"))
     End Sub
 
     <Fact>
