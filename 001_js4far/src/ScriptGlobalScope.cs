@@ -5,7 +5,7 @@
 /// </summary>
 [System.Runtime.CompilerServices.CompilerGlobalScopeAttribute]
 public class ScriptGlobalScope : Microsoft.JScript.GlobalScope {
-    public ScriptGlobalScope(Microsoft.JScript.GlobalScope e) : base(e, ((Microsoft.JScript.ScriptObject)e).engine) {
+    public ScriptGlobalScope(Microsoft.JScript.GlobalScope e) : base(e, e.engine) {
     }
     public object RegisterImports() {
         // Imports register into whatever scope is on top of the stack, so this push must come
