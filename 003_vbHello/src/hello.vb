@@ -20,13 +20,13 @@ Public Class Hello
     ''' </summary>
     Private m_PrfxJS As String = "js7"
     Private m_PrfxGuid As String = "guid"
-    Private m_PrfxMd5 As Object = "md5n"
+    Private m_PrfxMd5 As String = "md5n"
 
     ''' <summary>
     ''' The extension is appended to a file name to create a digest file and is checked for in
     ''' ProcessMd5 to decide whether to test a digest.
     ''' </summary>
-    Private md5digExt As Object = ".md5dig"
+    Private md5digExt As String = ".md5dig"
 
 	''' <summary>
 	''' The registered menu item is kept here so that clearing the Far property can unregister the
